@@ -210,7 +210,7 @@ Class TelemTest
     End Sub
 
 
-    Public Shared Sub Main()
+    Public Shared Sub Main(ByVal args() As String)
         Console.WriteLine("Starting application")
         Dim app As New TelemTest()
         strRPM = 0
@@ -226,6 +226,7 @@ Class TelemTest
 
         Porta.Open()
         Console.WriteLine("Port opened")
+        If args.Length > 0 AndAlso args(0) = "porttest" Then PortTest()
 
         ' A nonzero return counts as success.
         If OpenJoystick() Then
