@@ -97,7 +97,7 @@ Public Class TelemTestTests
     <Fact>
     Public Sub WaitsForTheSimulatorAndEndsOnAKey()
         Using run As New Run()
-            Threading.Thread.Sleep(2500)
+            Threading.Thread.Sleep(2500) ' no samples file: AppBegin fails and is retried each second
             Dim text = run.Quit()
             Assert.DoesNotContain("iRacingTelem", text)
             Assert.EndsWith("Closed port" & vbLf & "PPJoy: CloseJoystick" & vbLf & "PPJoy disconnected" & vbLf & "End" & vbLf, text)
