@@ -60,8 +60,9 @@ int AppWaitForNewSample(int *sampleType, int timeOutMs) {
 }
 
 void *AppGetSimData(int sampleType) {
-    if (!held || sampleType < 0 || sampleType >= kTypes || !requested[sampleType]) return NULL;
-    return sampleType == kDriverInput ? (void *)&driverInput : sampleType == kGaugeData ? (void *)&gaugeData : NULL;
+    if (held && sampleType == kDriverInput && requested[kDriverInput]) return &driverInput;
+    if (held && sampleType == kGaugeData && requested[kGaugeData]) return &gaugeData;
+    return NULL;
 }
 
 void AppClearSample(void) { held = 0; }
