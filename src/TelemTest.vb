@@ -194,7 +194,7 @@ Class TelemTest
     End Sub
 
 
-    Public shared sub PortTest()
+    Public Shared Sub PortTest()
         Dim i As Integer
         Dim bytes(0) As Byte
         Porta.Write(0) 'CLEARING WHAT MIGHT BE IN B
