@@ -196,7 +196,6 @@ Class TelemTest
 
     Public Shared Sub PortTest()
         Dim i As Integer
-        Dim bytes(0) As Byte
         Porta.Write(0) 'CLEARING WHAT MIGHT BE IN B
         For i = 1 To 8
             Porta.Write(i & i)
